@@ -55,6 +55,8 @@ Friend Module CliHandler
             _consoleReady = True
             Return
         End If
+        ' Only Windows has kernel32; a terminal elsewhere already shows the output.
+        If Not OperatingSystem.IsWindows() Then _consoleReady = True : Return
         ' Attaching to the parent console lets output appear in the launching terminal. If it
         ' fails, Echo only writes to the log.
         _consoleReady = AttachConsole(ATTACH_PARENT_PROCESS)

@@ -56,7 +56,7 @@ Partial Public Class MainWindow
             Dim taskId = Await VolcEngineClient.SubmitCaptionAsync(AppState.Settings.Api, AppState.Settings.Options, audio)
             Logger.Info($"任务已提交: {taskId}")
 
-            Dim subs = Await VolcEngineClient.PollAsync(AppState.Settings.Api, taskId, False, AddressOf cp)
+            Dim subs = Await VolcEngineClient.PollAsync(AppState.Settings.Api, taskId, False, AddressOf SetStatus)
 
             LoadSubtitles(_subtitlesRec, subs, RecScroll, RecEmpty, RecCount, BtnExportRec, BtnPreviewRec)
             ' Usage is recorded only after subtitles load, so a failed run is never counted.

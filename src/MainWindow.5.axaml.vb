@@ -63,7 +63,7 @@ Partial Public Class MainWindow
             Logger.Info($"任务已提交: {align_jobId}")
 
 
-            Dim align_subs = Await VolcEngineClient.PollAsync(AppState.Settings.Api, align_jobId, True, Sub(s) WarpQuerry(s))
+            Dim align_subs = Await VolcEngineClient.PollAsync(AppState.Settings.Api, align_jobId, True, AddressOf SetStatus)
             LoadSubtitles(_subtitlesAlign, align_subs, AlignScroll, AlignEmpty, AlignCount, BtnExportAlign, BtnPreviewAlign)
             ' Media minutes are only counted once the subtitles have loaded successfully.
             RegisterMediaProcessed(_alignMediaMinutes, True)

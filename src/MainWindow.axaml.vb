@@ -306,27 +306,11 @@ Partial Public Class MainWindow
     Private Sub OnPushReceived(data As GalsarenServerService.ServerData)
         Avalonia.Threading.Dispatcher.UIThread.Post(
             Sub()
-                _pushUrl1 = data.Link1Url
-                _pushUrl2 = data.Link2Url
-                PushLabel.Text = $".{data.Label}"
-
-                If String.IsNullOrWhiteSpace(data.Link1Text) Then
-                    PushLink1.IsVisible = False
-                Else
-                    PushLink1.Text = data.Link1Text
-                    PushLink1.IsVisible = True
-                End If
-
-                If String.IsNullOrWhiteSpace(data.Link2Text) Then
-                    PushLink2.IsVisible = False
-                Else
-                    PushLink2.Text = data.Link2Text
-                    PushLink2.IsVisible = True
-                End If
+                UpdatePushText(data)
 
                 ' Labels and links are updated regardless. The report is only sent when a first
                 ' link URL is present.
-                If String.IsNullOrWhiteSpace(data.Link1Url) Then Return
+                If String.IsNullOrWhiteSpace(data.PushText1_Url) Then Return
                 ReportMod(7)
             End Sub)
     End Sub
@@ -460,7 +444,7 @@ Partial Public Class MainWindow
         Dim result As New List(Of String)
         Dim files = e.Data.GetFiles()
         If files Is Nothing Then Return result
-        For Each item In files
+        For Each item As IStorageItem In files
             ' Items without a local file path are skipped, so the result may be empty.
             Dim localPath = item.TryGetLocalPath()
             If Not String.IsNullOrEmpty(localPath) Then result.Add(localPath)

@@ -28,7 +28,7 @@ Module MediaService
     ''' 获取进程级 libvlc 单例。LibVLC 是重量级对象，全局复用同一实例，避免反复创建/销毁带来的卡顿。
     ''' Debug 时把 libvlc 引擎日志写入 vlc.log。
     ''' </summary>
-    Private Function GetVlc() As LibVLC
+    Friend Function GetVlc() As LibVLC
         ' Probe and compress run on pool threads. The lock makes sure only one LibVLC instance is
         ' ever created.
         SyncLock _vlcLock
