@@ -29,14 +29,18 @@ Public Class MediaPreviewWindow
         Title = "媒体预览 · " & IO.Path.GetFileName(mediaPath)
         ' The player shares MediaService's LibVLC singleton.
         _player = New MediaPlayer(MediaService.GetVlc())
-        Me.FindControl(Of VideoView)("Video").MediaPlayer = _player
         AddHandler _timer.Tick, Sub() ShowPosition(_player.Time)
         ShowPosition(0)
     End Sub
 
     Protected Overrides Sub OnOpened(e As EventArgs)
         MyBase.OnOpened(e)
-        ' Playback starts once the window exists, so the video lands in the VideoView.
+        Dispatcher.UIThread.Post(AddressOf StartPlayback, DispatcherPriority.Background)
+    End Sub
+
+    Private Sub StartPlayback()
+        ' Playback starts once the VideoView's native window exists, so the video lands in it.
+        Me.FindControl(Of VideoView)("Video").MediaPlayer = _player
         Using m As New Media(MediaService.GetVlc(), _mediaPath, FromType.FromPath)
             _player.Play(m)
         End Using
