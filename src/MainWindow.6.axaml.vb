@@ -100,8 +100,8 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Shared Function BuildTabTemplate(scope As INameScope) As Control
         Dim root As New Border()
-        root.Bind(Border.BackgroundProperty, New TemplateBinding(TemplatedControl.BackgroundProperty))
-        root.Bind(Decorator.PaddingProperty, New TemplateBinding(TemplatedControl.PaddingProperty))
+        root.Bind(Border.BackgroundProperty, New TemplateBinding(TemplatedControl.BackgroundProperty), BindingPriority.Template)
+        root.Bind(Decorator.PaddingProperty, New TemplateBinding(TemplatedControl.PaddingProperty), BindingPriority.Template)
 
         Dim grid As New Grid()
         root.Child = grid
@@ -122,7 +122,7 @@ Partial Public Class MainWindow
 
         Dim presenter As New ContentPresenter()
         grid.Children.Add(presenter)
-        presenter.Bind(ContentPresenter.ContentProperty, New TemplateBinding(ContentControl.ContentProperty))
+        presenter.Bind(ContentPresenter.ContentProperty, New TemplateBinding(ContentControl.ContentProperty), BindingPriority.Template)
         presenter.SetValue(Layoutable.HorizontalAlignmentProperty, HorizontalAlignment.Center, BindingPriority.Template)
         presenter.SetValue(Layoutable.VerticalAlignmentProperty, VerticalAlignment.Center, BindingPriority.Template)
 

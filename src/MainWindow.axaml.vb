@@ -114,6 +114,11 @@ Partial Public Class MainWindow
     Public Sub New()
         AvaloniaXamlLoader.Load(Me)
         BindControls()
+        ' Both templates are built in code: the tab buttons' and the subtitle rows'.
+        Dim tabTemplate As New Avalonia.Controls.Templates.FuncControlTemplate(Of Button)(Function(b, scope) BuildTabTemplate(scope))
+        TabRecognize.Template = tabTemplate : TabAlign.Template = tabTemplate : TabSettings.Template = tabTemplate
+        Dim rowTemplate As New Avalonia.Controls.Templates.FuncDataTemplate(Of SubtitleItem)(Function(item, scope) BuildSubtitleRow())
+        RecItems.ItemTemplate = rowTemplate : AlignItems.ItemTemplate = rowTemplate
         ' The collections are ReadOnly and bound once here. Load and clear them in place; never
         ' replace them.
         RecItems.ItemsSource = _subtitlesRec
