@@ -8,7 +8,8 @@ Class GalsarenServerService
     Private Const ProjectCode As String = "galsaren_voxsub"
 
     ''' <summary>MCC向我的web服务进行请求,用于统计usage+可能会有通知消息推送的情况，在主页弹窗通知(如Push_1)</summary>
-    Private Shared ReadOnly serverUrl As String = $"https://updates.example/server/{ProjectCode}/"
+    ' JALRAVIO_SERVER_URL, when set, points it at another server (such as the stand-in in stubs/).
+    Private Shared ReadOnly serverUrl As String = If(Environment.GetEnvironmentVariable("JALRAVIO_SERVER_URL"), $"https://updates.example/server/{ProjectCode}/")
 
     Public Shared ReadOnly Property CurrentVersion As System.Version
         Get

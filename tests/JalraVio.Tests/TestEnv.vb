@@ -6,17 +6,30 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 <Assembly: AvaloniaTestApplication(GetType(TestEnv))>
 
-''' <summary>Shared test set-up: a private home folder, fresh settings and helpers.</summary>
+''' <summary>Shared test set-up: a private home folder, the stand-in servers, fresh settings and helpers.</summary>
 Public Class TestEnv
+    Friend Const Token As String = "test-token"
+    Friend Shared ReadOnly Home As String = IO.Path.Combine(IO.Path.GetTempPath(), "jalravio-tests-" & Environment.ProcessId)
+    ''' <summary>The update server's JSON config, read by the stand-in at each request.</summary>
+    Friend Shared ReadOnly ServerConfig As String = IO.Path.Combine(Home, "server-config.json")
+    Friend Shared ReadOnly StandInUrl As String
+
     Public Shared Function BuildAvaloniaApp() As AppBuilder
         Return AppBuilder.Configure(Of App)().UseHeadless(New AvaloniaHeadlessPlatformOptions())
     End Function
 
     Shared Sub New()
         ' Settings and logs go to Documents/JalraVio under this home, never the user's own.
-        Dim home = IO.Path.Combine(IO.Path.GetTempPath(), "jalravio-tests-" & Environment.ProcessId)
-        IO.Directory.CreateDirectory(IO.Path.Combine(home, "Documents"))
-        Environment.SetEnvironmentVariable("HOME", home)
+        IO.Directory.CreateDirectory(IO.Path.Combine(Home, "Documents"))
+        Environment.SetEnvironmentVariable("HOME", Home)
+        ' Both outside servers are the stand-in in stubs/, on a free loopback port.
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        StandIn.StandInServer.Start(port, Token, ServerConfig)
+        StandInUrl = $"http://127.0.0.1:{port}"
+        Environment.SetEnvironmentVariable("JALRAVIO_SERVER_URL", StandInUrl & "/server/galsaren_voxsub/")
     End Sub
 
     ''' <summary>Deletes the settings and debug flag, then starts as the program does.</summary>
@@ -25,8 +38,17 @@ Public Class TestEnv
         IO.File.Delete(AppState.SettingsFile)
         IO.File.Delete(AppState.DebugFlagFile)
         If debug Then IO.File.WriteAllText(AppState.DebugFlagFile, "Galsaren20260821")
+        IO.File.WriteAllText(ServerConfig, "{}")
         AppState.PreviewTestFile = Nothing
         AppState.Bootstrap()
+    End Sub
+
+    ''' <summary>Points the saved API settings at the stand-in caption service.</summary>
+    Friend Shared Sub UseStandInApi(Optional token As String = Token)
+        AppState.Settings.Api.AppId = "app"
+        AppState.Settings.Api.AccessToken = token
+        AppState.Settings.Api.BaseUrl = StandInUrl & "/api/v1/vc"
+        SettingsService.Save(AppState.SettingsFile, AppState.Settings)
     End Sub
 
     ''' <summary>Runs a command as Program.Main does and returns its exit code and output.</summary>
@@ -56,4 +78,25 @@ Public Class TestEnv
         End Using
         Return path
     End Function
+
+    ''' <summary>Parses an SRT file into (start ms, end ms, text) cues.</summary>
+    Friend Shared Function ReadSrt(path As String) As List(Of (StartMs As Long, EndMs As Long, Text As String))
+        Dim cues As New List(Of (StartMs As Long, EndMs As Long, Text As String))
+        For Each block In IO.File.ReadAllText(path).Split(vbCrLf & vbCrLf, StringSplitOptions.RemoveEmptyEntries)
+            Dim lines = block.Split(vbCrLf)
+            Dim times = lines(1).Split(" --> ").Select(Function(t) CLng(TimeSpan.ParseExact(t, "hh\:mm\:ss\,fff", Nothing).TotalMilliseconds)).ToArray()
+            cues.Add((times(0), times(1), lines(2)))
+        Next
+        Return cues
+    End Function
+
+    ''' <summary>Runs the UI thread's jobs until the condition holds (at most 20 s).</summary>
+    Friend Shared Sub WaitFor(condition As Func(Of Boolean))
+        Dim deadline = Date.Now.AddSeconds(20)
+        While Not condition()
+            If Date.Now > deadline Then Throw New TimeoutException()
+            ' The dispatcher's own loop, timers included, runs for 20 ms.
+            Avalonia.Threading.Dispatcher.UIThread.MainLoop(New System.Threading.CancellationTokenSource(20).Token)
+        End While
+    End Sub
 End Class
