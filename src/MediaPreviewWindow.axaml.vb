@@ -70,9 +70,15 @@ Public Class MediaPreviewWindow
         _subtitleText.Text = If(_current?.Text, "")
     End Sub
 
-    Protected Overrides Sub OnClosed(e As EventArgs)
+    Protected Overrides Sub OnClosing(e As WindowClosingEventArgs)
         _timer.Stop()
+        ' The player stops and leaves the VideoView while its native window still exists.
         _player.Stop()
+        Me.FindControl(Of VideoView)("Video").MediaPlayer = Nothing
+        MyBase.OnClosing(e)
+    End Sub
+
+    Protected Overrides Sub OnClosed(e As EventArgs)
         _player.Dispose()
         MyBase.OnClosed(e)
     End Sub

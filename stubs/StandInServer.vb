@@ -6,7 +6,8 @@
 '   recognition is a plain stand-in: no speech recognition is done, it answers numbered
 '   placeholder cues of a few seconds each over the audio's length.
 ' - The usage, notice and update server, at any other path (point JALRAVIO_SERVER_URL at it): it
-'   prints the posted JSON and answers {"config": …} with the JSON file named on the command line.
+'   prints the posted JSON and answers the start report (mod 0) with {"config": …}, the JSON file
+'   named on the command line; other reports get {}.
 ' Usage: dotnet run --project stubs -- <port> <access token> <config.json>
 Imports System.Collections.Concurrent
 Imports System.IO
@@ -68,11 +69,16 @@ Public Module StandInServer
         Dim path = req.Url.AbsolutePath
         Console.WriteLine($"{req.HttpMethod} {req.Url.PathAndQuery}")
         If Not path.StartsWith(CaptionPath) Then
+            Dim report As String
             Using reader As New StreamReader(req.InputStream, Encoding.UTF8)
-                Console.WriteLine("  " & Await reader.ReadToEndAsync())
+                report = Await reader.ReadToEndAsync()
             End Using
-            Dim config = If(File.Exists(configPath), File.ReadAllText(configPath), "{}")
-            Await ReplyAsync(ctx, "{""config"": " & config & "}")
+            Console.WriteLine("  " & report)
+            ' The config answers the start report (mod 0) alone; the program reports other events
+            ' (mod 7: a notice was shown) after it, and a config there would start it over.
+            Dim isStart = JsonDocument.Parse(report).RootElement.GetProperty("mod").GetInt32() = 0
+            Dim config = If(isStart AndAlso File.Exists(configPath), File.ReadAllText(configPath), Nothing)
+            Await ReplyAsync(ctx, If(config Is Nothing, "{}", "{""config"": " & config & "}"))
             Return
         End If
 
