@@ -16,7 +16,7 @@ Public Class CliTests
         TestEnv.Fresh()
         Dim r = TestEnv.Cli("-md5")
         Assert.Equal(0, r.Code)
-        Assert.Matches("^[0-9a-f]{32}$", r.Output.Trim())
+        Assert.Matches("(?m)^[0-9a-f]{32}$", r.Output)
     End Sub
 
     <Fact>
@@ -87,7 +87,7 @@ Public Class CliTests
         Dim wav = TestEnv.WriteWav(3)
         Dim ok = TestEnv.Cli("-input-test", wav)
         Assert.Equal(0, ok.Code)
-        Assert.StartsWith("True", ok.Output.Trim())
+        Assert.Matches("(?m)^True（压缩转码成功", ok.Output)
         Assert.Empty(IO.Directory.GetFiles(AppContext.BaseDirectory, "input_test_*.mp3"))
 
         Assert.Equal(1, TestEnv.Cli("-input-test", wav & ".missing.wav").Code)

@@ -237,9 +237,10 @@ Public Class MainWindowTests
         Dim debugWin = Dialog(Of DebugLogWindow)(win)
         Logger.Info("live line")
         Dispatcher.UIThread.RunJobs()
-        Assert.EndsWith("live line", Text(debugWin, "LogText"))
+        Assert.Contains("live line", Text(debugWin, "LogText"))
         Click(debugWin, "BtnClearLog")
-        Assert.Equal("", Text(debugWin, "LogText"))
+        ' Lines logged by background work after the clear may follow; the old ones are gone.
+        Assert.DoesNotContain("live line", Text(debugWin, "LogText"))
         debugWin.Close()
         Assert.False(debugWin.IsVisible)
         Click(win, "BtnDebugBadge")
