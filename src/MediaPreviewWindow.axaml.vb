@@ -56,8 +56,10 @@ Public Class MediaPreviewWindow
     End Sub
 
     Private Sub OnPlayPause(sender As Object, e As RoutedEventArgs)
-        If _player.IsPlaying Then _player.Pause() Else _player.Play()
-        DirectCast(sender, Button).Content = If(_player.IsPlaying, "播放", "暂停")
+        ' IsPlaying changes on libvlc's thread, so the label follows the state before the toggle.
+        Dim wasPlaying = _player.IsPlaying
+        If wasPlaying Then _player.Pause() Else _player.Play()
+        DirectCast(sender, Button).Content = If(wasPlaying, "播放", "暂停")
     End Sub
 
     Private Async Sub OnEditSubtitle(sender As Object, e As RoutedEventArgs)
