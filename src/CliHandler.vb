@@ -40,7 +40,8 @@ Friend Module CliHandler
             Return Nothing
         End If
 
-        Logger.Info("[CLI] 命令: " & String.Join(" ", args))
+        ' The -set commands carry the token and secret, so only their name is logged.
+        Logger.Info("[CLI] 命令: " & If(args(0).StartsWith("-set", StringComparison.OrdinalIgnoreCase), args(0), String.Join(" ", args)))
         Return Dispatch(args)
     End Function
 

@@ -54,15 +54,16 @@ Public Class DebugLogWindow
 
     Public Sub ForceClose()
         _forceClose = True
+        RemoveHandler Logger.LineWritten, AddressOf OnLogLine
         Me.Close()
     End Sub
 
     ''' <summary>
-    ''' Unless ForceClose set the flag, closing is cancelled and the window hidden, so it and
-    ''' its LineWritten handler survive a user close.
+    ''' Unless ForceClose set the flag or the owner is closing, closing is cancelled and the
+    ''' window hidden, so it and its LineWritten handler survive a user close.
     ''' </summary>
     Protected Overrides Sub OnClosing(e As WindowClosingEventArgs)
-        If Not _forceClose Then
+        If Not _forceClose AndAlso e.CloseReason <> WindowCloseReason.OwnerWindowClosing Then
             e.Cancel = True
             Me.Hide()
         End If

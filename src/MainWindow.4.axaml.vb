@@ -154,7 +154,12 @@ Partial Public Class MainWindow
             bad = True
         End Try
         ' The dialog is shown outside Try, so its own failure is not reported as a read error.
-        If bad Then Await ShowErrorAsync("读取失败", msg)
+        If bad Then
+            ' The cleared text takes the last document's card, preview and Start with it.
+            DocFileInfo.IsVisible = False : BtnDocEdit.IsVisible = False : BtnStartAlign.IsEnabled = False
+            DocPreview.Text = ""
+            Await ShowErrorAsync("读取失败", msg)
+        End If
     End Function
 
 End Class

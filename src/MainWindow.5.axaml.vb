@@ -33,7 +33,7 @@ Partial Public Class MainWindow
         If minutes >= 0 Then
             _alignMediaPath = mediaPath
             _alignMediaMinutes = minutes
-            BtnStartAlign.IsEnabled = Not _busy AndAlso _docText <> ""
+            BtnStartAlign.IsEnabled = Not _busy AndAlso Not _docEditing AndAlso _docText <> ""
             SetStatus($"已选择 {Path.GetFileName(mediaPath)}")
         Else
             _alignMediaPath = ""

@@ -158,10 +158,11 @@ Partial Public Class MainWindow
             End If
         Next
         If Not visible Then
-            ' Falling back to centering also resets Position so the stale off-screen coordinates
-            ' are not kept.
+            ' The window is already open, so the startup location no longer applies; the stale
+            ' off-screen position is replaced by the centre of the primary screen's work area.
             WindowStartupLocation = Avalonia.Controls.WindowStartupLocation.CenterScreen
-            Position = New Avalonia.PixelPoint(0, 0)
+            Dim area = If(Screens.Primary, Screens.All(0)).WorkingArea
+            Position = New Avalonia.PixelPoint(area.X + (area.Width - winRect.Width) \ 2, area.Y + (area.Height - winRect.Height) \ 2)
             Logger.Warn("上次窗口位置已不在任何显示器可视区内，回退为居中")
         Else
             Logger.DebugDetail($"窗口几何已恢复: {Position.X},{Position.Y} {Width}x{Height}")

@@ -124,8 +124,10 @@ Module MediaService
         End If
 
         ' 默认输出到临时文件
-        If outPath = "" Then
-            ' Every call gets a unique file under temp/JalraVio. This method never deletes it.
+        Dim tempOut = (outPath = "")
+        If tempOut Then
+            ' Every call gets a unique file under temp/JalraVio. This method deletes it only when
+            ' compression fails, since the caller then never learns its path.
             Dim tmpDir = IO.Path.Combine(IO.Path.GetTempPath(), "JalraVio")
             IO.Directory.CreateDirectory(tmpDir)
             outPath = IO.Path.Combine(tmpDir, Guid.NewGuid().ToString("N") & ".mp3")
@@ -212,20 +214,24 @@ Module MediaService
         ' Each one ends in a FriendlyException.
         If timedOut Then
             Logger.ErrorLog("libvlc 转码超时", Nothing)
+            If tempOut Then IO.File.Delete(outPath)
             Throw New FriendlyException("音频压缩超时，请确认文件可正常播放")
         End If
         If errMsg IsNot Nothing Then
             Logger.ErrorLog(errMsg, Nothing)
+            If tempOut Then IO.File.Delete(outPath)
             Throw New FriendlyException("音频压缩失败，请确认文件可正常播放且含有音轨")
         End If
         If asyncError IsNot Nothing Then
             Logger.ErrorLog("libvlc 转码失败", asyncError)
+            If tempOut Then IO.File.Delete(outPath)
             Throw New FriendlyException("音频压缩失败，请确认文件可正常播放且含有音轨")
         End If
         ' EndReached alone does not prove output was written, so a missing or zero-length file
         ' also counts as failure.
         If Not IO.File.Exists(outPath) OrElse New IO.FileInfo(outPath).Length = 0 Then
             Logger.ErrorLog("libvlc 转码输出为空", Nothing)
+            If tempOut Then IO.File.Delete(outPath)
             Throw New FriendlyException("音频压缩失败，请确认文件可正常播放且含有音轨")
         End If
 

@@ -203,14 +203,15 @@ Friend Module VolcEngineClient
                 End Try
                 Using doc
                     Dim el As JsonElement
-                    ' Only code 1002 counts as failure. A JSON body with another code, or with no
-                    ' code at all, is reported as success.
+                    ' Only code 1002 counts as failure. A JSON body with another code is reported as
+                    ' success; one with no code is judged by the HTTP status code.
                     If doc.RootElement.TryGetProperty("code", el) Then
                         Dim code = el.GetInt32()
                         If code = 1002 Then Return "连接失败：Access Token 无效或无权限（code=1002）"
                         ' 其它业务 code 说明请求到达服务端且鉴权通过
                         Return $"连接成功（code={code}，鉴权通过）"
                     End If
+                    If Not resp.IsSuccessStatusCode Then Return $"连接失败：HTTP {CInt(resp.StatusCode)}"
                     Return "连接成功（服务已响应，鉴权通过）"
                 End Using
             End Using

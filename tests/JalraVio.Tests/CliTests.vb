@@ -57,6 +57,7 @@ Public Class CliTests
         Assert.Equal(1, TestEnv.Cli("-set-secret").Code)
         Dim api = SettingsService.Load(AppState.SettingsFile).Api
         Assert.Equal(("app", "tok2", "sec"), (api.AppId, api.AccessToken, api.SecretKey))
+        Assert.DoesNotContain(Logger.SessionLines, Function(l) l.Contains("tok2") OrElse l.Contains("tok sec"))
         Assert.Equal(1, TestEnv.Cli("-set", "only", "two").Code)
 
         Assert.Equal(0, TestEnv.Cli("-set-clear").Code)

@@ -246,6 +246,10 @@ Public Class MainWindowTests
         Click(win, "BtnDebugBadge")
         Assert.True(debugWin.IsVisible)
         win.Close()
+        ' Closing the main window closes the debug window it owns, not just hides it.
+        Dim again = Open()
+        again.Close()
+        Assert.False(again.IsVisible)
         TestEnv.Fresh()
     End Sub
 
