@@ -343,19 +343,19 @@ Friend Module CliHandler
             ' deleted in Finally.
             compressedPath = MediaService.CompressToMp3Async(mediaPath, "").GetAwaiter().GetResult()
             Dim audioBytes = IO.File.ReadAllBytes(compressedPath)
-            Dim voices As List(Of SubtitleItem)
+            Dim subtitles As List(Of SubtitleItem)
             If isAlign Then
                 Echo("提交文稿打轴任务…")
                 Dim taskId = VolcEngineClient.SubmitAlignAsync(api, AppState.Settings.Options, audioBytes, IO.Path.GetFileName(mediaPath), script).GetAwaiter().GetResult()
                 Echo("任务已提交: " & taskId)
                 ' The flag is True only for alignment tasks, and progress messages go through
                 ' Echo.
-                voices = VolcEngineClient.PollAsync(api, taskId, True, Sub(s) Echo(s)).GetAwaiter().GetResult()
+                subtitles = VolcEngineClient.PollAsync(api, taskId, True, Sub(s) Echo(s)).GetAwaiter().GetResult()
             Else
                 Echo("提交字幕识别任务…")
                 Dim taskId = VolcEngineClient.SubmitCaptionAsync(api, AppState.Settings.Options, audioBytes).GetAwaiter().GetResult()
                 Echo("任务已提交: " & taskId)
-                voices = VolcEngineClient.PollAsync(api, taskId, False, Sub(s) Echo(s)).GetAwaiter().GetResult()
+                subtitles = VolcEngineClient.PollAsync(api, taskId, False, Sub(s) Echo(s)).GetAwaiter().GetResult()
             End If
 
             Dim outDir = IO.Path.GetDirectoryName(outputPath)
@@ -365,13 +365,13 @@ Friend Module CliHandler
             ' The stretch factor from the options rescales the timestamps. At 1.0 the times stay
             ' unchanged and no message is shown.
             Dim stretch = SrtHelper.GetTimeStretch(AppState.Settings.Options)
-            IO.File.WriteAllText(outputPath, SrtHelper.BuildSrt(voices, stretch), New System.Text.UTF8Encoding(True))
+            IO.File.WriteAllText(outputPath, SrtHelper.BuildSrt(subtitles, stretch), New System.Text.UTF8Encoding(True))
             If stretch <> 1.0 Then Echo($"已按 ×{stretch:0.00000} 校准时间轴")
 
             ' The count rises only after the SRT is written, so failed runs are not counted.
             AppState.Settings.MediaProcessedCount += 1
             SettingsService.Save(AppState.SettingsFile, AppState.Settings)
-            Echo($"完成：{voices.Count} 条字幕 → {outputPath}")
+            Echo($"完成：{subtitles.Count} 条字幕 → {outputPath}")
             Return 0
         Catch ex As FriendlyException
             Echo("失败：" & ex.Message)

@@ -35,7 +35,7 @@ Class GalsarenServerService
         Public Property PushText2_Url As String = ""
     End Class
 
-    Private Sub LoadConfig4Json(responseJson As String)
+    Private Sub LoadConfigFromJson(responseJson As String)
         Try
             Using doc = JsonDocument.Parse(responseJson)
                 Dim root = doc.RootElement
@@ -128,7 +128,7 @@ Class GalsarenServerService
                     Dim responseString As String = Await response.Content.ReadAsStringAsync()
                     Logger.DebugDetail("服务器统计响应: " & responseString)
 
-                    LoadConfig4Json(responseString)
+                    LoadConfigFromJson(responseString)
                 End Using
             End Using
         Catch ex As Exception

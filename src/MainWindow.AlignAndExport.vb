@@ -59,23 +59,23 @@ Partial Public Class MainWindow
             Dim audio = File.ReadAllBytes(tmpMp3)
 
             SetStatus("提交打轴任务…")
-            Dim align_jobId = Await VolcEngineClient.SubmitAlignAsync(AppState.Settings.Api, AppState.Settings.Options, audio, Path.GetFileName(_alignMediaPath), _docText)
-            Logger.Info($"任务已提交: {align_jobId}")
+            Dim taskId = Await VolcEngineClient.SubmitAlignAsync(AppState.Settings.Api, AppState.Settings.Options, audio, Path.GetFileName(_alignMediaPath), _docText)
+            Logger.Info($"任务已提交: {taskId}")
 
 
-            Dim align_subs = Await VolcEngineClient.PollAsync(AppState.Settings.Api, align_jobId, True, AddressOf SetStatus)
-            LoadSubtitles(_subtitlesAlign, align_subs, AlignScroll, AlignEmpty, AlignCount, BtnExportAlign, BtnPreviewAlign)
+            Dim subs = Await VolcEngineClient.PollAsync(AppState.Settings.Api, taskId, True, AddressOf SetStatus)
+            LoadSubtitles(_subtitlesAlign, subs, AlignScroll, AlignEmpty, AlignCount, BtnExportAlign, BtnPreviewAlign)
             ' Media minutes are only counted once the subtitles have loaded successfully.
             RegisterMediaProcessed(_alignMediaMinutes, True)
             ReportMod(4)
-            SetStatus($"打轴完成 · {align_subs.Count} 条字幕")
-            Logger.Info($"文稿打轴完成，共 {align_subs.Count} 条")
-        Catch ex2 As FriendlyException
-            Logger.ErrorLog(ex2.Message, Nothing)
-            SetStatus("打轴失败：" & ex2.Message)
-            errorMessage = ex2.Message
-        Catch ex3 As Exception
-            Logger.ErrorLog("文稿打轴任务失败", ex3)
+            SetStatus($"打轴完成 · {subs.Count} 条字幕")
+            Logger.Info($"文稿打轴完成，共 {subs.Count} 条")
+        Catch ex As FriendlyException
+            Logger.ErrorLog(ex.Message, Nothing)
+            SetStatus("打轴失败：" & ex.Message)
+            errorMessage = ex.Message
+        Catch ex As Exception
+            Logger.ErrorLog("文稿打轴任务失败", ex)
             SetStatus("打轴失败")
             errorMessage = "任务执行失败，请查看日志或稍后重试"
         Finally

@@ -168,9 +168,9 @@ Partial Public Class MainWindow
     Private Sub RefreshAboutPanel()
         ' ① 关于页 版本 + MD5
         AboutVersion.Text = $"版本 {AppInfo.DisplayVersion}　构建日期 {"2026-08-24"}"
-        Dim _md5 As String = AppInfo.SelfMd5
+        Dim md5 As String = AppInfo.SelfMd5
         ' An empty hash shows an "unavailable" message instead of a blank value.
-        AboutMd5.Text = If(_md5 = "", "MD5 自校验不可用", "MD5 " & _md5)
+        AboutMd5.Text = If(md5 = "", "MD5 自校验不可用", "MD5 " & md5)
 
         ' ② 左下角状态栏版本号（尚无新版本信息时）
         If _newVersionInfo Is Nothing Then

@@ -8,14 +8,14 @@ Imports Avalonia.Media.Immutable
 Partial Public Class MainWindow
     Inherits Avalonia.Controls.Window
 
-    Partial Private Class XamlClosure_1
+    Partial Private Class SubtitleRowTemplate
 
         ''' <summary>
         ''' Builds one subtitle row: the returned Border is the root, and every Binding resolves
         ''' against the row's DataContext item (Index, StartText, EndText, DurationText, Text,
         ''' CharCount).
         ''' </summary>
-        Public Shared Function Build_3(e As IServiceProvider) As Object
+        Public Shared Function Build(serviceProvider As IServiceProvider) As Object
             Dim row As New Border()
             row.BorderBrush = New ImmutableSolidColorBrush(&HFFEFEFEFUI)
             ' Only the bottom edge is drawn, so stacked rows get a single 1px separator between

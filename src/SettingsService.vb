@@ -62,9 +62,9 @@ Module SettingsService
             End Using
         Catch ex As Exception
             Logger.ErrorLog("配置文件损坏或无法解析，已重置为首次启动状态", ex)
-            Dim fresh2 = CreateDefault()
-            Save(path, fresh2)
-            Return fresh2
+            Dim fresh = CreateDefault()
+            Save(path, fresh)
+            Return fresh
         End Try
     End Function
 

@@ -55,20 +55,20 @@ Module SrtHelper
         Dim sb As New StringBuilder()
         Dim idx As Integer = 1
         For Each item In items
-            Dim s = item.StartMs
-            Dim e2 = item.EndMs
+            Dim startMs = item.StartMs
+            Dim endMs = item.EndMs
 
             ' An exact 1.0 skips the Double round-trip, so the stored values are written
             ' unchanged.
             If stretch <> 1.0 Then
                 ' CLng rounds to the nearest whole number: 60000 × 1.001 = 60060.
-                s = CLng(s * stretch)
-                e2 = CLng(e2 * stretch)
+                startMs = CLng(startMs * stretch)
+                endMs = CLng(endMs * stretch)
             End If
 
             ' Cues are numbered from 1, lines end in CRLF, and a blank line closes each cue.
             sb.Append(idx.ToString()).Append(vbCrLf)
-            sb.Append(MsToSrt(s)).Append(" --> ").Append(MsToSrt(e2)).Append(vbCrLf)
+            sb.Append(MsToSrt(startMs)).Append(" --> ").Append(MsToSrt(endMs)).Append(vbCrLf)
             sb.Append(item.Text).Append(vbCrLf)
             sb.Append(vbCrLf)
             idx += 1
