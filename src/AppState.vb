@@ -10,25 +10,9 @@ Friend Module AppState
     ' 内部测试：-preview-test "文件名"，由 App.axaml.vb 消费
     Public PreviewTestFile As String = Nothing
 
-    Private _IsDebug As Boolean = False
-    Public Property IsDebug As Boolean
-        Get
-            Return _IsDebug
-        End Get
-        Set(value As Boolean)
-            _IsDebug = value
-        End Set
-    End Property
+    Public Property IsDebug As Boolean = False
 
-    Private _Settings As AppSettingsData
     Public Property Settings As AppSettingsData
-        Get
-            Return _Settings
-        End Get
-        Set(value As AppSettingsData)
-            _Settings = value
-        End Set
-    End Property
 
     Public Sub Bootstrap()
         ' The folders must exist before the logger starts and before settings are saved.

@@ -156,7 +156,7 @@ Friend Module CliHandler
         Echo("作者: EvdaLio")
         Echo("辅助开发: Kimi K3")
         Echo("技术栈: Avalonia · Visual Basic.NET · .NET 10")
-        Echo("构建日期: 2026-08-24")
+        Echo($"构建日期: {AppInfo.BuildDate}")
     End Sub
 
     Private Sub EchoHelp()
@@ -188,7 +188,7 @@ Friend Module CliHandler
         Dim totalMin = s.MediaMinutesRec + s.MediaMinutesAlign
         ' Rates are per hour: 6.5 for recognition and 5.0 for alignment. For example, 90
         ' recognition minutes and 30 alignment minutes give 9.75 + 2.50 = 12.25.
-        Dim estCost = s.MediaMinutesRec / 60.0 * 6.5 + s.MediaMinutesAlign / 60.0 * 5.0
+        Dim estCost = s.MediaMinutesRec / 60.0 * AppInfo.PriceRecPerHour + s.MediaMinutesAlign / 60.0 * AppInfo.PriceAlignPerHour
         Echo("JalraVio 统计信息：")
         Echo("  运行次数:     " & s.RunCount.ToString())
         Echo("  处理媒体数:   " & s.MediaProcessedCount.ToString())

@@ -62,10 +62,10 @@ Partial Public Class MainWindow
 
             ' The length limit is tested before the audio track, so a file that is both too long
             ' and silent reports only the length.
-            If probe.DurationMinutes > 120 Then
+            If probe.DurationMinutes > MediaService.MaxDurationMinutes Then
                 Logger.Warn($"媒体超长: {probe.DurationMinutes:0.0} 分钟")
                 wrongTitle = "文件过长"
-                wrongMessage = $"该文件时长 {probe.DurationMinutes:0} 分钟，超过 120 分钟上限"
+                wrongMessage = $"该文件时长 {probe.DurationMinutes:0} 分钟，超过 {MediaService.MaxDurationMinutes} 分钟上限"
             ElseIf Not probe.HasAudio Then
                 Logger.Warn($"媒体无音轨: {mediaPath}")
                 wrongTitle = "没有音轨"

@@ -167,7 +167,7 @@ Partial Public Class MainWindow
     '. 刷新关于面板所有信息（信息数字 + 版本号+MD5 + 状态栏版本）
     Private Sub RefreshAboutPanel()
         ' ① 关于页 版本 + MD5
-        AboutVersion.Text = $"版本 {AppInfo.DisplayVersion}　构建日期 {"2026-08-24"}"
+        AboutVersion.Text = $"版本 {AppInfo.DisplayVersion}　构建日期 {AppInfo.BuildDate}"
         Dim md5 As String = AppInfo.SelfMd5
         ' An empty hash shows an "unavailable" message instead of a blank value.
         AboutMd5.Text = If(md5 = "", "MD5 自校验不可用", "MD5 " & md5)
@@ -179,8 +179,7 @@ Partial Public Class MainWindow
 
         ' ③ Settings 信息
         Dim s = AppState.Settings
-        Dim guid = s.GUID
-        AboutGuid.Text = guid
+        AboutGuid.Text = s.GUID
         AboutRunCount.Text = s.RunCount.ToString()
         AboutMediaCount.Text = s.MediaProcessedCount.ToString()
 
@@ -192,8 +191,8 @@ Partial Public Class MainWindow
             $"{totalMin:0.#} 分钟")
 
         ' 费用预估：@ 6.5 元/小时(识别) + 5 元/小时(对齐)
-        Dim costRec = s.MediaMinutesRec / 60.0 * 6.5
-        Dim costAlign = s.MediaMinutesAlign / 60.0 * 5.0
+        Dim costRec = s.MediaMinutesRec / 60.0 * AppInfo.PriceRecPerHour
+        Dim costAlign = s.MediaMinutesAlign / 60.0 * AppInfo.PriceAlignPerHour
         Dim totalCost = costRec + costAlign
         AboutMediaCost.Text = $"≈ {totalCost:0.00} 元"
     End Sub

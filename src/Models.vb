@@ -101,7 +101,7 @@ Public Class SubtitleItem
         Get
             ' For example, 1000 to 3250 ms gives "2.25s". The separator follows the current
             ' culture, and an end before the start gives a negative value.
-            Return CStr(((EndMs - StartMs) / 1000.0).ToString("0.00")) & "s"
+            Return ((EndMs - StartMs) / 1000.0).ToString("0.00") & "s"
         End Get
     End Property
 
