@@ -1,6 +1,3 @@
-Imports System.Net.Http
-Imports System.Text.Json
-
 ''' <summary>
 ''' Carries only a message; this type never keeps an inner exception.
 ''' </summary>

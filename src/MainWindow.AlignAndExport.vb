@@ -1,15 +1,9 @@
 Imports Avalonia.Controls
 Imports Avalonia.Interactivity
 Imports Avalonia.Platform.Storage
-Imports Avalonia.Media.Imaging
-Imports Avalonia.Threading
-Imports LibVLCSharp.Shared
 Imports System.Collections.ObjectModel
 Imports System.IO
 Imports System.Text
-Imports System.Text.Json
-Imports DocumentFormat.OpenXml.Packaging
-Imports DocumentFormat.OpenXml.Wordprocessing
 
 Partial Public Class MainWindow
     Inherits Window

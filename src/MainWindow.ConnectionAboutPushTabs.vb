@@ -6,7 +6,6 @@ Imports Avalonia.Data
 Imports Avalonia.Layout
 Imports Avalonia.Media
 Imports Avalonia.Media.Immutable
-Imports JalraVio.AppConfig
 
 Partial Public Class MainWindow
     Inherits Window

@@ -1,9 +1,7 @@
 Imports Avalonia.Controls
 Imports Avalonia.Input
-Imports Avalonia.Markup.Xaml
 Imports Avalonia.Platform.Storage
 Imports System.IO
-Imports System.Text.Json
 
 Partial Public Class MainWindow
     Inherits Window

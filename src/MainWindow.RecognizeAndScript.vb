@@ -2,9 +2,7 @@ Imports Avalonia.Controls
 Imports Avalonia.Interactivity
 Imports Avalonia.Media
 Imports Avalonia.Platform.Storage
-Imports LibVLCSharp.Avalonia
 Imports System.IO
-Imports System.Threading.Tasks
 
 Partial Public Class MainWindow
     Inherits Window

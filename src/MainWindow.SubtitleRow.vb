@@ -1,10 +1,8 @@
-Imports System.Net.WebSockets
 Imports Avalonia
 Imports Avalonia.Controls
 Imports Avalonia.Data
 Imports Avalonia.Layout
 Imports Avalonia.Media
-Imports LibVLCSharp.Shared
 
 Partial Public Class MainWindow
     Inherits Window

@@ -1,5 +1,4 @@
 Imports Avalonia
-Imports Avalonia.Controls.ApplicationLifetimes
 
 Module Program
     ''' <summary>
