@@ -6,12 +6,6 @@ Imports Avalonia.Threading
 Partial Public Class MainWindow
     Inherits Window
 
-    ' 从 axaml 中解析的控件
-
-    ' 自动保存防抖定时器
-
-    ' 01-关于板块
-
     Private Sub LoadSettingsToUi()
         ' Raised first so the change events fired by filling the controls below do not save a
         ' half-loaded configuration.
@@ -162,9 +156,9 @@ Partial Public Class MainWindow
     End Sub
 
 
-    '=========================[ 01-关于板块UI ]===========================
+    '=========================[ 关于板块UI ]===========================
 
-    '. 刷新关于面板所有信息（信息数字 + 版本号+MD5 + 状态栏版本）
+    ' 刷新关于面板所有信息（信息数字 + 版本号+MD5 + 状态栏版本）
     Private Sub RefreshAboutPanel()
         ' ① 关于页 版本 + MD5
         AboutVersion.Text = $"版本 {AppInfo.DisplayVersion}　构建日期 {AppInfo.BuildDate}"
@@ -197,23 +191,23 @@ Partial Public Class MainWindow
         AboutMediaCost.Text = $"≈ {totalCost:0.00} 元"
     End Sub
 
-    '. 作者链接点击
+    ' 作者链接点击
     Private Sub OnAuthorClick(sender As Object, e As Avalonia.Input.PointerPressedEventArgs)
         ReportMod(8)  ' Mod8: About 底部，点击作者链接
         OpenUrl("https://author.example/")
     End Sub
 
-    '. "获取火山API" 按钮（内嵌蓝色超链接样式）
+    ' "获取火山API" 按钮（内嵌蓝色超链接样式）
     Private Sub OnGetVolcApiClick(sender As Object, e As Avalonia.Input.PointerPressedEventArgs)
         OpenUrl("https://console.volcengine.com/speech")
     End Sub
 
-    ' . Avalonia 链接
+    ' Avalonia 链接
     Private Sub OnTechStackClick(sender As Object, e As Avalonia.Input.PointerPressedEventArgs)
         OpenUrl("https://www.avaloniaui.net/")
     End Sub
 
-    '. 显隐密码
+    ' 显隐密码
     Private Sub TogglePwd(txt As TextBox, icoOn As PathIcon, icoOff As PathIcon)
         ' 1. 翻转当前可见状态
         txt.RevealPassword = Not txt.RevealPassword
@@ -223,7 +217,7 @@ Partial Public Class MainWindow
         icoOff.IsVisible = Not txt.RevealPassword     ' 可见时隐藏闭眼，隐藏时显示闭眼
     End Sub
 
-    '. 点击输入框右侧的小眼睛图标
+    ' 点击输入框右侧的小眼睛图标
     Private Sub OnToggleTokenEye(sender As Object, e As RoutedEventArgs)
         TogglePwd(TxtAccessToken, IcoEyeTokenOn, IcoEyeTokenOff)
     End Sub
