@@ -106,8 +106,8 @@ Partial Public Class MainWindow
         If picked Is Nothing Then Return False
         Dim writeError As Boolean = False
         Try
-            Dim c = SrtHelper.GetTimeStretch(AppState.Settings.Options)
-            Dim content = SrtHelper.BuildSrt(items, c)
+            Dim stretch = SrtHelper.GetTimeStretch(AppState.Settings.Options)
+            Dim content = SrtHelper.BuildSrt(items, stretch)
             Using outStream As Stream = Await picked.OpenWriteAsync()
                 ' True writes a UTF-8 BOM at the start of the file.
                 Dim bytes = New UTF8Encoding(True).GetBytes(content)
@@ -115,7 +115,7 @@ Partial Public Class MainWindow
             End Using
             ' The note only appears when the stretch factor is not 1; for example, 1.00002 shows
             ' as "×1.00002".
-            Dim suffix = If(c <> 1.0, $"（已按 ×{c:0.00000} 校准）", "")
+            Dim suffix = If(stretch <> 1.0, $"（已按 ×{stretch:0.00000} 校准）", "")
             Logger.Info($"SRT 已导出: {picked.Name}（{items.Count} 条）{suffix}")
             SetStatus("已导出 " & picked.Name & suffix)
         Catch ex As Exception
